@@ -581,7 +581,7 @@ Public Class DMSDatabase
         If (m_Albums.Contains(TrackItem.TrackAlbumName) = False) Then
             AddTrack = New Album(m_ApplicationPath)
             AddTrack.Name = TrackItem.TrackAlbumName
-            m_Albums.Add(TrackItem.TrackAlbumName, AddTrack)
+            m_Albums.Add(AddTrack)
         Else
             AddTrack = m_Albums.Item(TrackItem.TrackAlbumName)
         End If
@@ -674,7 +674,7 @@ Public Class DMSDatabase
         If (m_Artists.Contains(TrackItem.TrackArtist) = False) Then
             AddTrack = New Album(m_ApplicationPath)
             AddTrack.Name = TrackItem.TrackArtist
-            m_Artists.Add(TrackItem.TrackArtist, AddTrack)
+            m_Artists.Add(AddTrack)
         Else
             AddTrack = m_Artists.Item(TrackItem.TrackArtist)
         End If
@@ -695,7 +695,7 @@ Public Class DMSDatabase
         If (m_Genres.Contains(GenreName) = False) Then
             AddTrack = New Album(m_ApplicationPath)
             AddTrack.Name = GenreName
-            m_Genres.Add(GenreName, AddTrack)
+            m_Genres.Add(AddTrack)
         Else
             AddTrack = m_Genres.Item(GenreName)
         End If
