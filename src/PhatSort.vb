@@ -197,7 +197,6 @@ Public Class PhatSort
                 If TempSort.Contains(TrackKey) = False Then
                     Dim SubTrack As New Track(PassedApplicationPath, CurrentPlaylist.AlbumKey)
                     SubTrack = CurrentTrack.Clone(CurrentPlaylist.AlbumKey)
-                    SubTrack.TrackPosition = TempSort.Count + 1
                     TempSort.Add(TrackKey, SubTrack)
                 End If
                 TrackIndex += 1
@@ -206,6 +205,7 @@ Public Class PhatSort
             'Rebuild playlist with sorted track order
             CurrentPlaylist.Tracks.Clear()
             For Each PlaylistItem As Track In TempSort.Values
+                PlaylistItem.TrackPosition = CurrentPlaylist.Tracks.Count + 1
                 CurrentPlaylist.Tracks.Add(PlaylistItem, PlaylistItem.TrackKey)
             Next
             PlaylistIndex += 1

@@ -42,6 +42,7 @@ Public Class TTS
                                     Optional ByVal FileName As String = "", _
                                     Optional ByVal DefaultAudioFormat As Integer = 30) As Boolean
         Dim oVoice As New SpeechLib.SpVoice
+        TTSVoice = oVoice
         Dim SpeechFlags As SpeechLib.SpeechVoiceSpeakFlags = SpeechLib.SpeechVoiceSpeakFlags.SVSFlagsAsync
         Dim voices As SpeechLib.ISpeechObjectTokens = oVoice.GetVoices("", "")
         For Each token As SpeechLib.ISpeechObjectToken In voices

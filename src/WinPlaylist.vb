@@ -88,6 +88,7 @@ Public Class WinPlaylist
                     isUnknown = False
                     artistname = ""
                     temptrack.FileName = finfo.Name
+                    temptrack.TrackDMSLocation = filepath
                     If IO.File.Exists(filepath) And bUseID3Info Then
                         Try
                             ' A tag-read failure does not drop the track; it is still added below.
@@ -104,7 +105,6 @@ Public Class WinPlaylist
                         temptrack.TrackTitle = "<Track: " & temptrack.FileName & " is missing!>"
                         temptrack.TrackArtist = ""
                     End If
-                    temptrack.TrackDMSLocation = filepath
                     trackCollection.Add(temptrack, temptrack.TrackTitle)
                 End If
             End If

@@ -1,0 +1,120 @@
+''' <summary>
+''' Building the cartridge databases from an opened DMS, plainly and through PhatSort.
+''' </summary>
+Public Class DatabaseTests
+    Implements IDisposable
+
+    Public Sub New()
+        Cartridge.Clear()
+        Cartridge.WriteIni("[Profiles]", "active_profile=Rock")
+        Cartridge.LayOut("Rock", {"a.mp3", "b.mp3"}, {"c.mp3"})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Cartridge.Clear()
+    End Sub
+
+    Private Const ProfileFolder As String = Cartridge.Root & "Profiles/Rock/"
+
+    <Fact>
+    Public Sub BuildWritesTracksIndexesAndAnnouncements()
+        Dim Cart As DMS = Cartridge.Open(New RecordingForm)
+        Cart.ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
+        Dim Lines() As String = IO.File.ReadAllText(Cartridge.Root & "tracks.db").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(3, Lines.Length)
+        Assert.Equal("/dos/data/Media_Rock/List0/b.mp3" & vbTab & "b.mp3" & vbTab & "<Unknown>" & vbTab & "Playlist0" & vbTab & vbTab & "2" & vbTab & "/dos/data/Media_Rock/List0/b.mp3" & vbTab & "2" & vbTab, Lines(1))
+        Assert.Equal({3, 0, Lines(0).Length + 2, Lines(0).Length + Lines(1).Length + 4}, Cartridge.ReadInt32s(Cartridge.Root & "tracks.idx"))
+        Assert.Equal({1, 2}, Cartridge.ReadInt32s(ProfileFolder & "P0.idx"))
+        Assert.Equal({3}, Cartridge.ReadInt32s(ProfileFolder & "P1.idx"))
+        Assert.Equal({2, 1}, Cartridge.ReadInt32s(ProfileFolder & "num_tracks.db"))
+        For Each Group As String In {"Albums", "Artists", "Genres"}
+            Assert.Equal({1, 3}, Cartridge.ReadInt32s(ProfileFolder & Group & "/num_tracks.db"))
+            Assert.Equal(26, Cartridge.ReadInt32s(ProfileFolder & Group & "/alpha.db").Length)
+        Next
+        ' An empty genre is grouped as "Unclassified", which is the only genre starting with U.
+        Dim Alpha() As Integer = Cartridge.ReadInt32s(ProfileFolder & "Genres/alpha.db")
+        Assert.Equal(0, Alpha(Asc("U") - Asc("A")))
+        Assert.Equal(25, Alpha.Count(Function(Index) Index = -1))
+        Assert.True(New IO.FileInfo(Cartridge.Root & "TTS/Unclassified.wav").Length > 44)
+        Assert.True(IO.File.Exists(Cartridge.Root & "TTS/c.mp3.wav"))
+        Assert.Equal(1, New IniFile(Cartridge.Root & "phatbox.ini").GetInteger("Phatbox", "modification", 0))
+        AssertTracksDatMatchesIndexes(3)
+    End Sub
+
+    <Fact>
+    Public Sub SecondBuildRaisesTheCounterReplacesIndexesAndKeepsAnnouncements()
+        Dim Cart As DMS = Cartridge.Open(New RecordingForm)
+        Cart.ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
+        IO.File.WriteAllText(Cartridge.Root & "TTS/Unclassified.wav", "kept")
+        Cart.ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
+        Assert.Equal(2, New IniFile(Cartridge.Root & "phatbox.ini").GetInteger("Phatbox", "modification", 0))
+        Assert.Equal({1, 2}, Cartridge.ReadInt32s(ProfileFolder & "P0.idx"))
+        Assert.Equal({1, 2, 3}, Cartridge.ReadInt32s(ProfileFolder & "Genres/1.idx"))
+        Assert.Equal("kept", IO.File.ReadAllText(Cartridge.Root & "TTS/Unclassified.wav"))
+    End Sub
+
+    <Fact>
+    Public Sub PhatSortBuildGroupsThroughPhatSort()
+        Cartridge.Clear()
+        Cartridge.WriteIni("[Profiles]", "active_profile=Rock")
+        Cartridge.LayOut("Rock", {"b.mp3", "a.mp3"}, {"c.mp3"})
+        Dim Host As New Windows.Forms.Form
+        Dim OverAllText As New Windows.Forms.Label, CurrentText As New Windows.Forms.Label
+        Dim OverAllBar As New Windows.Forms.ProgressBar, CurrentBar As New Windows.Forms.ProgressBar, TaskBar As New Windows.Forms.ProgressBar
+        Host.Controls.AddRange({OverAllText, CurrentText, OverAllBar, CurrentBar, TaskBar})
+        Dim Options As New PhatSortOptions
+        Options.Enabled = True
+        Cartridge.Open(New RecordingForm).ActiveProfile.UpdateProfileDatabases(OverAllText, OverAllBar, CurrentText, CurrentBar, TaskBar, "", 0, 0, Options)
+        ' PhatSort groups untagged tracks by their playlist's name, and an empty genre as
+        ' "Unidentified Genre".
+        Assert.Equal({2, 2, 1}, Cartridge.ReadInt32s(ProfileFolder & "Albums/num_tracks.db"))
+        Assert.Equal({3}, Cartridge.ReadInt32s(ProfileFolder & "Albums/2.idx"))
+        Assert.Equal({2, 1, 3}, Cartridge.ReadInt32s(ProfileFolder & "Artists/1.idx"))
+        Assert.True(IO.File.Exists(Cartridge.Root & "TTS/Unidentified Genre.wav"))
+        Assert.False(IO.File.Exists(Cartridge.Root & "TTS/Unclassified.wav"))
+        AssertTracksDatMatchesIndexes(3)
+    End Sub
+
+    <Fact>
+    Public Sub SubSortOrdersByAlbumThenTitleAndRenamesRepeatedKeys()
+        Dim Mix As New Album("")
+        Mix.Name = "Mix"
+        ' Keys are album\title. The second "A\X" is renamed "A\X2" by the count, which is there
+        ' already, so that track is left out; the second "A\Intro" becomes "A\Intro4" and stays.
+        For Each Tag As String() In {({"X2", "A"}), ({"X", "A"}), ({"X", "A"}), ({"Zed", "B"}), ({"Intro", "A"}), ({"Intro", "A"})}
+            Dim Tagged As New Track("", "")
+            Tagged.TrackTitle = Tag(0)
+            Tagged.TrackAlbumName = Tag(1)
+            Tagged.TrackArtist = "Band"
+            Mix.Tracks.Add(Tagged)
+        Next
+        Dim Playlists As New AlbumCollection
+        Playlists.Add(Mix, Mix.Name)
+        Dim Albums As SortedList = Nothing, Artists As SortedList = Nothing, Genres As SortedList = Nothing
+        Dim Sorter As New PhatSort("", PhatSort.TagProperty.Album, PhatSort.TagProperty.None, PhatSort.TagProperty.Artist, PhatSort.TagProperty.Album, PhatSort.TagProperty.Genre, PhatSort.TagProperty.None)
+        Sorter.Sort(Playlists, Albums, Artists, Genres)
+        Dim Band As Album = Artists("Band")
+        Assert.Equal({"Intro", "Intro", "X", "X2", "Zed"}, Band.Tracks.Cast(Of Track)().Select(Function(T) T.TrackTitle))
+        Assert.Equal({1, 2, 3, 4, 5}, Band.Tracks.Cast(Of Track)().Select(Function(T) T.TrackPosition))
+        Assert.Equal({"A", "B"}, Albums.Keys.Cast(Of String)())
+    End Sub
+
+    ''' <summary>
+    ''' Each tracks.dat record gives, for genre, artist and album, the group whose .idx file holds
+    ''' the track's ID and the track's 1-based place in it.
+    ''' </summary>
+    Private Sub AssertTracksDatMatchesIndexes(ByVal TrackCount As Integer)
+        Dim Records() As Integer = Cartridge.ReadInt32s(Cartridge.Root & "tracks.dat")
+        Assert.Equal(TrackCount * 8, Records.Length)
+        For TrackID As Integer = 1 To TrackCount
+            Dim Record As Integer = (TrackID - 1) * 8
+            Assert.Equal(Array.IndexOf(Cartridge.ReadInt32s(ProfileFolder & "P" & (Records(Record) - 1) & ".idx"), TrackID) + 1, Records(Record + 1))
+            Dim Group As Integer = 0
+            For Each Folder As String In {"Genres", "Artists", "Albums"}
+                Group += 2
+                Dim GroupIDs() As Integer = Cartridge.ReadInt32s(ProfileFolder & Folder & "/" & Records(Record + Group) & ".idx")
+                Assert.Equal(Array.IndexOf(GroupIDs, TrackID) + 1, Records(Record + Group + 1))
+            Next
+        Next
+    End Sub
+End Class
