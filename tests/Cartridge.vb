@@ -48,6 +48,24 @@ Public Class RecordingForm
 End Class
 
 ''' <summary>
+''' Tests on the stand-in drive start on profile Rock, active, with playlists {a.mp3, b.mp3} and
+''' {c.mp3}, and leave the drive empty.
+''' </summary>
+Public MustInherit Class LaidOutCartridge
+    Implements IDisposable
+
+    Public Sub New()
+        Cartridge.Clear()
+        Cartridge.WriteIni("[Profiles]", "active_profile=Rock")
+        Cartridge.LayOut("Rock", {"a.mp3", "b.mp3"}, {"c.mp3"})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Cartridge.Clear()
+    End Sub
+End Class
+
+''' <summary>
 ''' Lays out test cartridges in /E, the folder behind the stand-in drive /E\ (stubs/dms-drive).
 ''' </summary>
 Public Module Cartridge

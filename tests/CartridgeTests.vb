@@ -2,20 +2,12 @@
 ''' Opening, switching, synching and updating a profile on the stand-in drive /E\.
 ''' </summary>
 Public Class CartridgeTests
-    Implements IDisposable
-
-    Public Sub New()
-        Cartridge.Clear()
-        Cartridge.WriteIni("[Profiles]", "active_profile=Rock")
-        Cartridge.LayOut("Rock", {"a.mp3", "b.mp3"}, {"c.mp3"})
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Cartridge.Clear()
-    End Sub
+    Inherits LaidOutCartridge
 
     <Fact>
     Public Sub OpenLoadsTheActiveProfile()
+        ' Only the number of .pbx files counts: this one makes P2.pbx be looked for, and skipped.
+        IO.File.WriteAllText(Cartridge.Root & "Profiles/Rock/extra.pbx", "")
         Dim Cart As DMS = Cartridge.Open(New RecordingForm)
         Assert.Equal("Rock", Cart.ActiveProfileName)
         Assert.Equal(2, Cart.Albums.Count)
@@ -128,6 +120,33 @@ Public Class CartridgeTests
         Form.Playlists = Nothing
         Dim Failure As Exception = Assert.Throws(Of Exception)(Sub() Cart.Synch(DMS.SynchType.SynchType_From_PC, , Library))
         Assert.EndsWith("did not provide a media collection.", Failure.Message)
+    End Sub
+
+    <Fact>
+    Public Sub IniFileFollowsWindowsRules()
+        Dim Ini As New IniFile(Cartridge.Root & "settings.ini")
+        Assert.Equal("none", Ini.GetString("Section", "Key", "none"))
+        IO.File.WriteAllText(Cartridge.Root & "settings.ini", "[Section]" & vbCrLf & "Key=old" & vbCrLf & "Other=kept" & vbCrLf & "Count=x" & vbCrLf)
+        Ini.WriteString("SECTION", "key", "new")
+        Ini.WriteInteger("Added", "Count", 7)
+        Assert.Equal("new", Ini.GetString("section", "KEY", ""))
+        Assert.Equal("kept", Ini.GetString("Section", "Other", ""))
+        Assert.Equal(7, Ini.GetInteger("Added", "Count", 0))
+        Assert.Equal(3, Ini.GetInteger("Section", "Count", 3))
+        Assert.Equal("none", Ini.GetString("Section", "Missing", "none"))
+    End Sub
+
+    <Fact>
+    Public Sub FileCopyReportsEachBlock()
+        IO.File.WriteAllBytes(Cartridge.Root & "big.bin", New Byte(149999) {})
+        Dim Copier As New FileCopy
+        Dim Progress As New List(Of String)
+        AddHandler Copier.ProgressChanged, Sub(ByRef Sender As FileCopy) Progress.Add(Sender.BytesCopied & "/" & Sender.TotalBytes)
+        Copier.SourceURL = Cartridge.Drive & "big.bin"
+        Copier.DestPath = Cartridge.Drive & "copy.bin"
+        Copier.DownloadFile("", "")
+        Assert.Equal({"65536/150000", "131072/150000", "150000/150000"}, Progress)
+        Assert.Equal(150000, New IO.FileInfo(Cartridge.Root & "copy.bin").Length)
     End Sub
 
     <Fact>

@@ -2,17 +2,7 @@
 ''' Building the cartridge databases from an opened DMS, plainly and through PhatSort.
 ''' </summary>
 Public Class DatabaseTests
-    Implements IDisposable
-
-    Public Sub New()
-        Cartridge.Clear()
-        Cartridge.WriteIni("[Profiles]", "active_profile=Rock")
-        Cartridge.LayOut("Rock", {"a.mp3", "b.mp3"}, {"c.mp3"})
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Cartridge.Clear()
-    End Sub
+    Inherits LaidOutCartridge
 
     Private Const ProfileFolder As String = Cartridge.Root & "Profiles/Rock/"
 
