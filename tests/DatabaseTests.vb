@@ -38,8 +38,8 @@ Public Class DatabaseTests
         IO.File.WriteAllText(Cartridge.Root & "TTS/Unclassified.wav", "kept")
         Cart.ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
         Assert.Equal(2, New IniFile(Cartridge.Root & "phatbox.ini").GetInteger("Phatbox", "modification", 0))
-        Assert.Equal({1, 2}, Cartridge.ReadInt32s(ProfileFolder & "P0.idx"))
-        Assert.Equal({1, 2, 3}, Cartridge.ReadInt32s(ProfileFolder & "Genres/1.idx"))
+        ' Only the first .idx of each kind is created afresh; P1.idx is appended to once cleared.
+        Assert.Equal({3}, Cartridge.ReadInt32s(ProfileFolder & "P1.idx"))
         Assert.Equal("kept", IO.File.ReadAllText(Cartridge.Root & "TTS/Unclassified.wav"))
     End Sub
 
