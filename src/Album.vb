@@ -148,13 +148,13 @@ Public Class Album
                         NewTrack.TrackDMSLocation = Line.Replace("/", "\")
                     End If
                     NewTrack.FileName = NewTrack.TrackDMSLocation.Substring(NewTrack.TrackDMSLocation.LastIndexOf("\") + 1)
-                    If IO.File.Exists(NewTrack.TrackDMSLocation) And UseTagInfo Then
+                    If Not IO.File.Exists(NewTrack.TrackDMSLocation) Then
+                        NewTrack.TrackTitle = "<Track: " & NewTrack.FileName & " is missing!>"
+                    ElseIf UseTagInfo Then
                         NewTrack.ReadTags(False)
-                    ElseIf IO.File.Exists(NewTrack.TrackDMSLocation) Then
+                    Else
                         NewTrack.TrackTitle = NewTrack.FileName
                         NewTrack.TrackArtist = "<Unknown>"
-                    Else
-                        NewTrack.TrackTitle = "<Track: " & NewTrack.FileName & " is missing!>"
                     End If
                     m_Tracks.Add(NewTrack, NewTrack.TrackTitle)
                 End If
