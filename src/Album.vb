@@ -129,9 +129,10 @@ Public Class Album
     ''' Reads the playlist at PlayListLocation into a fresh Tracks and sets AlbumTracks to their
     ''' count. A .wpl goes through WinPlaylist; an .m3u gives a track a line, "#" lines skipped,
     ''' with /dos/data/ standing for the root of the drive the playlist is on (its first three
-    ''' characters). UseTagInfo has the tags read where the file exists.
+    ''' characters). UseTagInfo has the tags read where the file exists; a track whose tags can't
+    ''' be read is kept.
     ''' </summary>
-    Public Sub ReadTracks(ByVal Pattern As String, Optional ByVal UseTagInfo As Boolean = False)
+    Public Sub ReadTracks(ByVal Pattern As String, Optional ByVal UseTagInfo As Boolean = True)
         If m_PlayListLocation.ToLower.EndsWith(".wpl") Then
             m_Tracks = New WinPlaylist(m_BassStartupPath).GetTrackInfo(Me, UseTagInfo)
         Else
@@ -151,7 +152,10 @@ Public Class Album
                     If Not IO.File.Exists(NewTrack.TrackDMSLocation) Then
                         NewTrack.TrackTitle = "<Track: " & NewTrack.FileName & " is missing!>"
                     ElseIf UseTagInfo Then
-                        NewTrack.ReadTags(False)
+                        Try
+                            NewTrack.ReadTags(False)
+                        Catch
+                        End Try
                     Else
                         NewTrack.TrackTitle = NewTrack.FileName
                         NewTrack.TrackArtist = "<Unknown>"

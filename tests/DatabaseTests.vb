@@ -32,6 +32,37 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub BuildReadsTagsAndKeepsATrackWhoseTagsCannotBeRead()
+        Cartridge.Clear()
+        Cartridge.WriteIni("[Profiles]", "active_profile=Rock")
+        Cartridge.LayOut("Rock", {"so_what.wav", "blue.wav"}, {"take5.wav", "junk.wav"})
+        ' junk.wav keeps its text content, which TagLib refuses as a WAV file.
+        For Each Tag As String() In {({"List0/so_what.wav", "So What", "Miles Davis", "Kind of Blue"}), ({"List0/blue.wav", "Blue in Green", "Miles Davis", "Kind of Blue"}), ({"List1/take5.wav", "Take Five", "Dave Brubeck", "Time Out"})}
+            Dim FileName As String = Cartridge.Root & "Media_Rock/" & Tag(0)
+            Diagnostics.Process.Start("sox", "-n -r 8000 -c 1 " & FileName & " synth 0.1 sine 440").WaitForExit()
+            Using TagFile As TagLib.File = TagLib.File.Create(FileName)
+                TagFile.Tag.Title = Tag(1)
+                TagFile.Tag.Performers = {Tag(2)}
+                TagFile.Tag.Album = Tag(3)
+                TagFile.Save()
+            End Using
+        Next
+        Cartridge.Open(New RecordingForm).ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
+        Dim Lines() As String = IO.File.ReadAllText(Cartridge.Root & "tracks.db").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal({"So What", "Blue in Green", "Take Five", ""}, Lines.Select(Function(Line) Line.Split(vbTab)(1)))
+        Assert.Equal({"Miles Davis", "Miles Davis", "Dave Brubeck", ""}, Lines.Select(Function(Line) Line.Split(vbTab)(2)))
+        ' Groups sort by name: albums "", Kind of Blue, Time Out; artists "", Dave Brubeck, Miles Davis.
+        Assert.Equal({3, 1, 2, 1}, Cartridge.ReadInt32s(ProfileFolder & "Albums/num_tracks.db"))
+        Assert.Equal({1, 2}, Cartridge.ReadInt32s(ProfileFolder & "Albums/2.idx"))
+        Assert.Equal(1, Cartridge.ReadInt32s(ProfileFolder & "Albums/alpha.db")(Asc("K") - Asc("A")))
+        Assert.Equal({3, 1, 1, 2}, Cartridge.ReadInt32s(ProfileFolder & "Artists/num_tracks.db"))
+        Assert.Equal({1, 2}, Cartridge.ReadInt32s(ProfileFolder & "Artists/3.idx"))
+        Assert.Equal(2, Cartridge.ReadInt32s(ProfileFolder & "Artists/alpha.db")(Asc("M") - Asc("A")))
+        Assert.True(New IO.FileInfo(Cartridge.Root & "TTS/Kind of Blue.wav").Length > 44)
+        AssertTracksDatMatchesIndexes(4)
+    End Sub
+
+    <Fact>
     Public Sub SecondBuildRaisesTheCounterReplacesIndexesAndKeepsAnnouncements()
         Dim Cart As DMS = Cartridge.Open(New RecordingForm)
         Cart.ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
