@@ -130,7 +130,7 @@ Public Class Album
     ''' count. A .wpl goes through WinPlaylist; an .m3u gives a track a line, "#" lines skipped,
     ''' with /dos/data/ standing for the root of the drive the playlist is on (its first three
     ''' characters). UseTagInfo has the tags read where the file exists; a track whose tags can't
-    ''' be read is kept.
+    ''' be read is kept under its file name.
     ''' </summary>
     Public Sub ReadTracks(ByVal Pattern As String, Optional ByVal UseTagInfo As Boolean = True)
         If m_PlayListLocation.ToLower.EndsWith(".wpl") Then
@@ -155,6 +155,8 @@ Public Class Album
                         Try
                             NewTrack.ReadTags(False)
                         Catch
+                            NewTrack.TrackTitle = NewTrack.FileName
+                            NewTrack.TrackArtist = "<Unknown>"
                         End Try
                     Else
                         NewTrack.TrackTitle = NewTrack.FileName

@@ -79,8 +79,7 @@ Public Class DMSDatabase
         Me.m_CurrentProgressBar = CurrentProgressBar
         Me.m_CurrentProgressLabel = CurrentProgressLabel
         Me.m_TinyProgressBar = TinyProgress
-        ' This is stored before the trailing backslash is added below, so the TTS paths built from
-        ' m_DMSPath need the caller to supply the backslash.
+        If DMSPath.EndsWith("\") = False Then DMSPath &= "\"
         Me.m_DMSPath = DMSPath
         Me.m_PhatSortOptions = UserPhatSortOptions
         Me.m_TTSVoice = TTSVoice
@@ -100,13 +99,10 @@ Public Class DMSDatabase
         Me.m_Artists = New Artists
         Me.m_Genres = New Genres
         Me.m_Albums = New Albums
-        If DMSPath.EndsWith("\") = False Then DMSPath &= "\"
         Me.m_ApplicationPath = ApplicationPath
         Me.m_Playlists = Playlists
 
-        WriteTrackIndexes(DMSPath)
-        ' Returns True whatever WriteTrackIndexes reports.
-        Return True
+        Return WriteTrackIndexes(DMSPath)
     End Function
 
     Private Function WriteTrackIndexes(ByVal DMSPath As String) As Boolean
@@ -120,8 +116,8 @@ Public Class DMSDatabase
         If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressBar.Value = 0
         If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Text = "Preparing DMS track positions..."
         If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Refresh()
+        Dim osw As FileStream = Nothing
         Try
-            Dim osw As FileStream
             Dim bs As BinaryWriter
             osw = New FileStream(DMSPath & "tracks.idx", FileMode.Create)
             bs = New BinaryWriter(osw)
@@ -154,6 +150,7 @@ Public Class DMSDatabase
             WriteTracksDat(DMSPath, tPos)
             Return True
         Catch
+            If osw IsNot Nothing Then osw.Close()
             Return False
         End Try
     End Function
@@ -197,7 +194,7 @@ Public Class DMSDatabase
                     bs.Write(GetBytes(PlaylistPosition))
                     ' Value steps once per listed track against a Maximum of TotalTrackCount.
                     ' Going past Maximum throws, and the outer Catch then skips the announcement
-                    ' files.
+                    ' files and passes the failure on.
                     If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressBar.Value += 1
                 Next
             Next
@@ -215,6 +212,8 @@ Public Class DMSDatabase
         Catch ex As Exception
             Dim sAdios As String
             sAdios = ex.Message
+            If osw IsNot Nothing Then osw.Close()
+            Throw
         End Try
     End Sub
 
@@ -257,7 +256,7 @@ Public Class DMSDatabase
         If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Parent.Refresh()
         ClearIDXData(BrowseType.BrowseMode_RootAlbums)
         If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressBar.Value += 1
-        If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressLabel.Parent.Refresh()
+        If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Parent.Refresh()
         ClearIDXData(BrowseType.BrowseMode_Albums)
         If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressBar.Value += 1
         If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Parent.Refresh()
@@ -324,13 +323,12 @@ Public Class DMSDatabase
                         bs.Write(GetBytes(TrackItem.RelativeLocation & vbTab))
                         bs.Write(GetBytes(CStr(TrackItem.TrackPosition) & vbTab))
                         bs.Write(GetBytes(PList.ArtLocation & vbCrLf))
-                        Dim PlaylistName As String = PList.Name
                         Dim AnnouncementFileName As String = m_DMSPath & "TTS\" & ReplaceInvalidFileNameCharacters(TrackItem.TrackTitle) & ".wav"
                         ' An existing announcement file is never regenerated, so a changed voice
                         ' or rate only affects new names.
                         If Not System.IO.File.Exists(AnnouncementFileName) Then
                             Dim opd As PhoneticDictionary = New PhoneticDictionary
-                            Dim PlayListNamePhoneticced As String = opd.GetPhonetics(PlaylistName)
+                            Dim PlayListNamePhoneticced As String = opd.GetPhonetics(TrackItem.TrackTitle)
                             Dim tts As TTS = New TTS
                             tts.GenerateSpeech(m_TTSVoice, PlayListNamePhoneticced, m_TTSRate, AnnouncementFileName, m_TTSFormat)
                         End If
@@ -426,12 +424,13 @@ Public Class DMSDatabase
 
             ' ***********************************
         Catch
-            ' On failure tracks.db is closed and the offsets gathered so far are returned. The
-            ' remaining index files are not written.
+            ' On failure tracks.db is closed and the failure is passed on. The remaining index files
+            ' are not written.
             If osw IsNot Nothing Then
                 osw.Close()
                 osw = Nothing
             End If
+            Throw
         End Try
         Return tmpIntegerArray
     End Function
@@ -780,8 +779,7 @@ Public Class DMSDatabase
 
     ''' <summary>
     ''' These handlers use the progress controls without Nothing checks. Enabling PhatSort with any
-    ''' of them left as Nothing throws during Sort, and the Catch in WriteTracksDB then ends the
-    ''' build.
+    ''' of them left as Nothing throws during Sort, which ends the build and makes it return False.
     ''' </summary>
     Private Sub m_PhatSort_ApplyingSortOrder(ByVal CurrentVIOTMode As PhatSort.VIOTModeType, ByVal PlayListPosition As Integer, ByVal PlayListMax As Integer, ByVal TrackPosition As Integer, ByVal TrackCount As Integer) Handles m_PhatSort.ApplyingSortOrder
         m_OverAllProgressLabel.Text = "Preparing SSA/VIOT Modes via PhatSort..."
@@ -791,7 +789,7 @@ Public Class DMSDatabase
         m_CurrentProgressLabel.Text = CurrentVIOTMode.ToString & ": Playlist " & (PlayListPosition + 1) & " of " & PlayListMax
         m_CurrentProgressLabel.Refresh()
         m_TinyProgressBar.Maximum = TrackCount + 1
-        m_TinyProgressBar.Value = TrackCount
+        m_TinyProgressBar.Value = TrackPosition
     End Sub
 
     Private Sub m_PhatSort_BuildingVIOTPlaylists(ByVal PlayListPosition As Integer, ByVal PlayListMax As Integer, ByVal TrackPosition As Integer, ByVal TrackCount As Integer) Handles m_PhatSort.BuildingVIOTPlaylists
@@ -802,6 +800,6 @@ Public Class DMSDatabase
         m_CurrentProgressLabel.Text = "Playlist " & (PlayListPosition + 1) & " of " & PlayListMax
         m_CurrentProgressLabel.Refresh()
         m_TinyProgressBar.Maximum = TrackCount + 1
-        m_TinyProgressBar.Value = TrackCount
+        m_TinyProgressBar.Value = TrackPosition
     End Sub
 End Class

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Reads and writes one INI file by Windows rules: a missing file, section or key gives the
-''' default, names ignore case, and writing creates the file and section and sets only that key.
+''' default, names ignore case, and writing creates the file and section and sets only that key,
+''' or removes it when the value is Nothing.
 ''' </summary>
 Public Class IniFile
     Private m_Path As String = ""
@@ -27,7 +28,7 @@ Public Class IniFile
 
     Public Sub WriteString(ByVal Section As String, ByVal Key As String, ByVal Value As String)
         Dim Data As IniParser.Model.IniData = ReadData()
-        Data(Section)(Key) = Value
+        If Value Is Nothing Then Data(Section).RemoveKey(Key) Else Data(Section)(Key) = Value
         m_Parser.WriteFile(m_Path, Data, System.Text.Encoding.GetEncoding(1252))
     End Sub
 

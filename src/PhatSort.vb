@@ -68,14 +68,13 @@ Public Class PhatSort
                 'Add the track to each Playlist type
                 For VIOTMode As VIOTModeType = VIOTModeType.Album To VIOTModeType.Genre
                     Dim VIOTTagType As TagProperty = TagProperty.None
-                    ' Only the album view follows a configurable tag. The artist and genre views
-                    ' always group by the artist and genre keys.
+                    ' Each view groups by the tag its link setting names.
                     If VIOTMode = VIOTModeType.Album Then
                         VIOTTagType = AlbumLink
                     ElseIf VIOTMode = VIOTModeType.Artist Then
-                        VIOTTagType = TagProperty.Artist
+                        VIOTTagType = ArtistLink
                     ElseIf VIOTMode = VIOTModeType.Genre Then
-                        VIOTTagType = TagProperty.Genre
+                        VIOTTagType = GenreLink
                     End If
 
                     'Add the tags to each playlist type
@@ -105,13 +104,13 @@ Public Class PhatSort
         RaiseEvent ApplyingSortOrder(VIOTModeType.Album, 0, 0, 0, 0)
         ' Sorting runs only after every track has been placed, because each view playlist must be
         ' complete before its tracks are reordered.
-        If AlbumSubSort <> TagProperty.None Then SubSort(VIOTAlbums, AlbumSubSort)
+        If AlbumSubSort <> TagProperty.None Then SubSort(VIOTAlbums, AlbumSubSort, VIOTModeType.Album)
 
         RaiseEvent ApplyingSortOrder(VIOTModeType.Artist, 0, 0, 0, 0)
-        If ArtistSubSort <> TagProperty.None Then SubSort(VIOTArtists, ArtistSubSort)
+        If ArtistSubSort <> TagProperty.None Then SubSort(VIOTArtists, ArtistSubSort, VIOTModeType.Artist)
 
         RaiseEvent ApplyingSortOrder(VIOTModeType.Genre, 0, 0, 0, 0)
-        If GenreSubsort <> TagProperty.None Then SubSort(VIOTGenres, GenreSubsort)
+        If GenreSubsort <> TagProperty.None Then SubSort(VIOTGenres, GenreSubsort, VIOTModeType.Genre)
 
         'Return the sorted albums in the VIOT
         ReturnedAlbums = VIOTAlbums : ReturnedArtists = VIOTArtists : ReturnedGenres = VIOTGenres
@@ -154,13 +153,13 @@ Public Class PhatSort
     ''' Rebuilds each playlist in the order of the generated keys, and clones each track into the
     ''' playlist's album key.
     ''' </summary>
-    Private Sub SubSort(ByRef BasePlaylists As SortedList, ByVal SubSortType As TagProperty)
+    Private Sub SubSort(ByRef BasePlaylists As SortedList, ByVal SubSortType As TagProperty, ByVal VIOTMode As VIOTModeType)
         'for each playlist, sort within playlist based on SortType
         Dim TrackKey As String = ""
         Dim PlaylistIndex As Integer = 0
-        RaiseEvent ApplyingSortOrder(VIOTModeType.Album, 0, BasePlaylists.Count, 0, 0)
+        RaiseEvent ApplyingSortOrder(VIOTMode, 0, BasePlaylists.Count, 0, 0)
         For Each CurrentPlaylist As Album In BasePlaylists.Values
-            RaiseEvent ApplyingSortOrder(VIOTModeType.Album, PlaylistIndex, BasePlaylists.Count, 0, CurrentPlaylist.Tracks.Count)
+            RaiseEvent ApplyingSortOrder(VIOTMode, PlaylistIndex, BasePlaylists.Count, 0, CurrentPlaylist.Tracks.Count)
             Dim TempSort As New SortedList
             Dim TrackIndex As Integer = 0
             For Each CurrentTrack As Track In CurrentPlaylist.Tracks
@@ -191,8 +190,10 @@ Public Class PhatSort
 
                 ' A repeated key gets the current entry count appended, so a second "Intro" in a
                 ' list that already holds three entries becomes "Intro3". If that suffixed key
-                ' also exists, the check below leaves the track out of the rebuilt playlist.
-                If TempSort.Contains(TrackKey) Then TrackKey = TrackKey & CStr(TempSort.Count)
+                ' also exists, the count is appended again until the key is new.
+                While TempSort.Contains(TrackKey)
+                    TrackKey = TrackKey & CStr(TempSort.Count)
+                End While
 
                 If TempSort.Contains(TrackKey) = False Then
                     Dim SubTrack As New Track(PassedApplicationPath, CurrentPlaylist.AlbumKey)
@@ -200,7 +201,7 @@ Public Class PhatSort
                     TempSort.Add(TrackKey, SubTrack)
                 End If
                 TrackIndex += 1
-                RaiseEvent ApplyingSortOrder(VIOTModeType.Album, PlaylistIndex, BasePlaylists.Count, TrackIndex, CurrentPlaylist.Tracks.Count)
+                RaiseEvent ApplyingSortOrder(VIOTMode, PlaylistIndex, BasePlaylists.Count, TrackIndex, CurrentPlaylist.Tracks.Count)
             Next
             'Rebuild playlist with sorted track order
             CurrentPlaylist.Tracks.Clear()
@@ -355,6 +356,12 @@ Public Class PhoneticDictionary
             DictionaryIni.WriteString("Dictionary", "Dictionary_Keyword_" & KeywordIndex, Phoneme.Keyword)
             DictionaryIni.WriteString("Dictionary", "Dictionary_Phonetic_" & KeywordIndex, Phoneme.Phonetic)
         Next
+        ' Entries left from a longer dictionary are removed, or they would load again.
+        While DictionaryIni.GetString("Dictionary", "Dictionary_Keyword_" & KeywordIndex + 1, "") > ""
+            KeywordIndex += 1
+            DictionaryIni.WriteString("Dictionary", "Dictionary_Keyword_" & KeywordIndex, Nothing)
+            DictionaryIni.WriteString("Dictionary", "Dictionary_Phonetic_" & KeywordIndex, Nothing)
+        End While
 
         Return True
     End Function
@@ -362,9 +369,9 @@ Public Class PhoneticDictionary
     Public Function GetPhonetics(ByVal SourcePhrase As String) As String
         Dim FixedPhonetic As String = CType(SourcePhrase.Clone, String)
 
-        ' ". " is removed first so that sentence breaks and abbreviations are not spoken as "dot".
-        ' "Vol. 2" becomes "Vol2", while "3.5" becomes "3 dot 5".
-        FixedPhonetic = FixedPhonetic.Replace(". ", "")
+        ' ". " becomes a space first so that sentence breaks and abbreviations are not spoken as
+        ' "dot". "Vol. 2" becomes "Vol 2", while "3.5" becomes "3 dot 5".
+        FixedPhonetic = FixedPhonetic.Replace(". ", " ")
         FixedPhonetic = FixedPhonetic.Replace(".", " dot ")
 
         For Each Phoneme As PhoneticItem In m_Dictionary

@@ -235,7 +235,7 @@ Public Class Profile
             CollectionToSynch = m_Albums
         End If
 
-        m_ParentForm.SynchProgressInitialised(SkinnableGUI.SynchType.SynchType_DMS, SkinnableGUI.SynchType.SynchType_PC, m_Albums.Count)
+        m_ParentForm.SynchProgressInitialised(SkinnableGUI.SynchType.SynchType_DMS, SkinnableGUI.SynchType.SynchType_PC, CollectionToSynch.Count)
         I = 0
         J = 0
         ' Without a selection, CollectionToSynch is m_Albums itself.
@@ -267,9 +267,9 @@ Public Class Profile
 
                     If Not Cancelled Then
 
-                        ' Colons are removed because ":" is not allowed in a Windows folder name,
+                        ' Colons and the other characters not allowed in a folder name are removed,
                         ' so "Disc: 1" becomes "Disc 1".
-                        LocalPath = m_CurrentMediaPath & "\" & tmpAlbum.Name.Replace(":", "")
+                        LocalPath = m_CurrentMediaPath & "\" & String.Join("", tmpAlbum.Name.Replace(":", "").Split(System.IO.Path.GetInvalidFileNameChars))
                         If Not System.IO.Directory.Exists(LocalPath) Then
                             Try
                                 System.IO.Directory.CreateDirectory(LocalPath)
@@ -560,10 +560,11 @@ Public Class Profile
         For Each tmpTrack As Track In vAlbum.Tracks
             ' Each track's location is brought into the /dos/data/ form with forward slashes used
             ' inside the playlist. The matching text is then replaced by the track's local path,
-            ' DestinationLocation\album name\file name. Lines matching no track stay as they were.
+            ' the album's copy folder DestinationAlbumPath\file name. Lines matching no track stay
+            ' as they were.
             ReplaceString = tmpTrack.TrackDMSLocation.Replace(m_DMSDrive.Name, "/dos/data/")
             ReplaceString = ReplaceString.Replace("\", "/")
-            NewM3u = NewM3u.Replace(ReplaceString, DestinationLocation & "\" & vAlbum.Name & "\" & tmpTrack.FileName)
+            NewM3u = NewM3u.Replace(ReplaceString, DestinationAlbumPath & "\" & tmpTrack.FileName)
         Next
         'First check to see if the local playlist path exists
         If Not System.IO.Directory.Exists(DestinationLocation & "\_Local_Playlists\") Then

@@ -34,7 +34,7 @@ Public Class TTS
     ''' <summary>
     ''' DefaultAudioFormat is an index into m_SupportedFormats, and 30 is "44kHz 16 Bit Mono". Any
     ''' value outside 0 to 35 other than -1 throws before the Try blocks. With no FileName the text
-    ''' is spoken to the default output, and True is returned even if Speak fails.
+    ''' is spoken to the default output, and False is returned if Speak fails.
     ''' </summary>
     Public Function GenerateSpeech(ByVal SpeechVoice As String, _
                                     ByVal SpeechText As String, _
@@ -84,7 +84,9 @@ Public Class TTS
                 WaveStream.Close()
                 Return True
             Catch errorData As Exception
-                ' Any failure opening the file or speaking returns False with no detail.
+                ' Any failure opening the file or speaking closes the stream and returns False with
+                ' no detail.
+                WaveStream.Close()
                 Return False
             End Try
         Else
@@ -92,7 +94,7 @@ Public Class TTS
             Try
                 oVoice.Speak(SpeechText, SFlags)
             Catch e As Exception
-
+                Return False
             End Try
 
             Return True

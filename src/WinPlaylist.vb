@@ -28,8 +28,8 @@ Public Class WinPlaylist
             If split(currentelem).Trim > "" Then
                 ' The last <title> line wins. The tags must be on the same line as the name.
                 If split(currentelem).Trim.StartsWith("<title>", StringComparison.OrdinalIgnoreCase) Then
-                    split(currentelem) = split(currentelem).Replace("<title>", "")
-                    split(currentelem) = split(currentelem).Replace("</title>", "")
+                    split(currentelem) = System.Text.RegularExpressions.Regex.Replace(split(currentelem), "<title>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                    split(currentelem) = System.Text.RegularExpressions.Regex.Replace(split(currentelem), "</title>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                     temp.Name = split(currentelem).Trim
                 ElseIf split(currentelem).Trim.StartsWith("<media src") Then
                     currentTrack += 1
@@ -75,13 +75,14 @@ Public Class WinPlaylist
                     End If
                     split(currentelem) = split(currentelem).Replace("""", "").Trim
                     
-                    ' Both parts need a "\". For example, "..\Music\a.mp3" gives "\a.mp3" and
-                    ' "..\Music".
+                    ' Both parts need a "\", so a bare file name is taken from the playlist's own
+                    ' folder. For example, "..\Music\a.mp3" gives "\a.mp3" and "..\Music".
+                    If split(currentelem).IndexOf("\") = -1 Then split(currentelem) = ".\" & split(currentelem)
                     unknownFileName = split(currentelem).Substring(split(currentelem).LastIndexOf("\"))
                     ffile = split(currentelem).Substring(0, split(currentelem).LastIndexOf("\")).Trim
                     ' DirectoryInfo resolves "..", so with dirBase D:\Lib\Lists the path becomes
-                    ' D:\Lib\Music\a.mp3.
-                    d = New IO.DirectoryInfo(dirBase & "\" & ffile)
+                    ' D:\Lib\Music\a.mp3. An absolute folder such as E:\Music is taken as it is.
+                    d = New IO.DirectoryInfo(IO.Path.Combine(dirBase, ffile))
                     filepath = d.FullName & unknownFileName
                     finfo = New IO.FileInfo(filepath)
                     temptrack = New Track(m_BassStartupPath, CurrentAlbum.AlbumKey)
@@ -105,6 +106,7 @@ Public Class WinPlaylist
                         temptrack.TrackTitle = "<Track: " & temptrack.FileName & " is missing!>"
                         temptrack.TrackArtist = ""
                     End If
+                    If isUnknown Then temptrack.TrackTitle = temptrack.FileName : temptrack.TrackArtist = "<Unknown>"
                     trackCollection.Add(temptrack, temptrack.TrackTitle)
                 End If
             End If

@@ -63,8 +63,12 @@ Public Class CartridgeTests
 
     <Fact>
     Public Sub SynchFromDMSCopiesOnlyTheSelectedPlaylist()
-        Cartridge.Open(New RecordingForm).Synch(DMS.SynchType.SynchType_From_DMS, {1})
-        Assert.True(IO.File.Exists(Cartridge.MediaFolder & "Playlist1/c.mp3"))
+        Dim Cart As DMS = Cartridge.Open(New RecordingForm)
+        ' The copy folder drops the colon, and the local playlist points into it.
+        Cart.Albums(1).Name = "Disc: 1"
+        Cart.Synch(DMS.SynchType.SynchType_From_DMS, {1})
+        Assert.True(IO.File.Exists(Cartridge.MediaFolder & "Disc 1/c.mp3"))
+        Assert.Contains(Cartridge.MediaPath & "\Disc 1\c.mp3", IO.File.ReadAllText(Cartridge.MediaFolder & "_Local_Playlists/P1.m3u"))
         Assert.False(IO.Directory.Exists(Cartridge.MediaFolder & "Playlist0"))
         Assert.False(IO.File.Exists(Cartridge.MediaFolder & "_Local_Playlists/P0.pbx"))
     End Sub

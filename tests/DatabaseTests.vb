@@ -26,7 +26,9 @@ Public Class DatabaseTests
         Assert.Equal(0, Alpha(Asc("U") - Asc("A")))
         Assert.Equal(25, Alpha.Count(Function(Index) Index = -1))
         Assert.True(New IO.FileInfo(Cartridge.Root & "TTS/Unclassified.wav").Length > 44)
-        Assert.True(IO.File.Exists(Cartridge.Root & "TTS/c.mp3.wav"))
+        ' A track's announcement speaks its title, so it is as long as "c.mp3" spoken alone.
+        Call New TTS().GenerateSpeech("", New PhoneticDictionary().GetPhonetics("c.mp3"), 0, Cartridge.Drive & "title.wav", 0)
+        Assert.Equal(New IO.FileInfo(Cartridge.Root & "title.wav").Length, New IO.FileInfo(Cartridge.Root & "TTS/c.mp3.wav").Length)
         Assert.Equal(1, New IniFile(Cartridge.Root & "phatbox.ini").GetInteger("Phatbox", "modification", 0))
         AssertTracksDatMatchesIndexes(3)
     End Sub
@@ -49,9 +51,10 @@ Public Class DatabaseTests
         Next
         Cartridge.Open(New RecordingForm).ActiveProfile.UpdateProfileDatabases(Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing)
         Dim Lines() As String = IO.File.ReadAllText(Cartridge.Root & "tracks.db").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-        Assert.Equal({"So What", "Blue in Green", "Take Five", ""}, Lines.Select(Function(Line) Line.Split(vbTab)(1)))
-        Assert.Equal({"Miles Davis", "Miles Davis", "Dave Brubeck", ""}, Lines.Select(Function(Line) Line.Split(vbTab)(2)))
-        ' Groups sort by name: albums "", Kind of Blue, Time Out; artists "", Dave Brubeck, Miles Davis.
+        Assert.Equal({"So What", "Blue in Green", "Take Five", "junk.wav"}, Lines.Select(Function(Line) Line.Split(vbTab)(1)))
+        Assert.Equal({"Miles Davis", "Miles Davis", "Dave Brubeck", "<Unknown>"}, Lines.Select(Function(Line) Line.Split(vbTab)(2)))
+        ' Groups sort by name: albums "", Kind of Blue, Time Out; artists <Unknown>, Dave Brubeck,
+        ' Miles Davis.
         Assert.Equal({3, 1, 2, 1}, Cartridge.ReadInt32s(ProfileFolder & "Albums/num_tracks.db"))
         Assert.Equal({1, 2}, Cartridge.ReadInt32s(ProfileFolder & "Albums/2.idx"))
         Assert.Equal(1, Cartridge.ReadInt32s(ProfileFolder & "Albums/alpha.db")(Asc("K") - Asc("A")))
@@ -60,6 +63,25 @@ Public Class DatabaseTests
         Assert.Equal(2, Cartridge.ReadInt32s(ProfileFolder & "Artists/alpha.db")(Asc("M") - Asc("A")))
         Assert.True(New IO.FileInfo(Cartridge.Root & "TTS/Kind of Blue.wav").Length > 44)
         AssertTracksDatMatchesIndexes(4)
+    End Sub
+
+    <Fact>
+    Public Sub BuildTakesADrivePathWithoutBackslashAndABarWithoutLabel()
+        Dim Host As New Windows.Forms.Form, CurrentBar As New Windows.Forms.ProgressBar
+        Host.Controls.Add(CurrentBar)
+        Assert.True(New DMSDatabase().BuildDMSDatabases("/E", Cartridge.Drive & "Profiles\Rock", Cartridge.Open(New RecordingForm).Albums, "", Nothing, Nothing, Nothing, CurrentBar, Nothing, "", 0, 0, Nothing))
+        Assert.True(IO.File.Exists(Cartridge.Root & "TTS/Unclassified.wav"))
+        Assert.Equal({3}, Cartridge.ReadInt32s(ProfileFolder & "P1.idx"))
+    End Sub
+
+    <Fact>
+    Public Sub BuildReportsAFailure()
+        Dim Options As New PhatSortOptions
+        Options.Enabled = True
+        ' PhatSort's progress handlers need every control, so this build fails in WriteTracksDB.
+        Assert.False(New DMSDatabase().BuildDMSDatabases(Cartridge.Drive, Cartridge.Drive & "Profiles\Rock", Cartridge.Open(New RecordingForm).Albums, "", Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Options))
+        IO.Directory.CreateDirectory(Cartridge.Root & "tracks.dat")
+        Assert.False(New DMSDatabase().BuildDMSDatabases(Cartridge.Drive, Cartridge.Drive & "Profiles\Rock", Cartridge.Open(New RecordingForm).Albums, "", Nothing, Nothing, Nothing, Nothing, Nothing, "", 0, 0, Nothing))
     End Sub
 
     <Fact>
@@ -101,7 +123,7 @@ Public Class DatabaseTests
         Dim Mix As New Album("")
         Mix.Name = "Mix"
         ' Keys are album\title. The second "A\X" is renamed "A\X2" by the count, which is there
-        ' already, so that track is left out; the second "A\Intro" becomes "A\Intro4" and stays.
+        ' already, so it becomes "A\X22"; the second "A\Intro" becomes "A\Intro5".
         For Each Tag As String() In {({"X2", "A"}), ({"X", "A"}), ({"X", "A"}), ({"Zed", "B"}), ({"Intro", "A"}), ({"Intro", "A"})}
             Dim Tagged As New Track("", "")
             Tagged.TrackTitle = Tag(0)
@@ -115,9 +137,14 @@ Public Class DatabaseTests
         Dim Sorter As New PhatSort("", PhatSort.TagProperty.Album, PhatSort.TagProperty.None, PhatSort.TagProperty.Artist, PhatSort.TagProperty.Album, PhatSort.TagProperty.Genre, PhatSort.TagProperty.None)
         Sorter.Sort(Playlists, Albums, Artists, Genres)
         Dim Band As Album = Artists("Band")
-        Assert.Equal({"Intro", "Intro", "X", "X2", "Zed"}, Band.Tracks.Cast(Of Track)().Select(Function(T) T.TrackTitle))
-        Assert.Equal({1, 2, 3, 4, 5}, Band.Tracks.Cast(Of Track)().Select(Function(T) T.TrackPosition))
+        Assert.Equal({"Intro", "Intro", "X", "X2", "X", "Zed"}, Band.Tracks.Cast(Of Track)().Select(Function(T) T.TrackTitle))
+        Assert.Equal({1, 2, 3, 4, 5, 6}, Band.Tracks.Cast(Of Track)().Select(Function(T) T.TrackPosition))
         Assert.Equal({"A", "B"}, Albums.Keys.Cast(Of String)())
+        ' The artist and genre views follow their link settings: here by album and by artist.
+        Sorter = New PhatSort("", PhatSort.TagProperty.Album, PhatSort.TagProperty.None, PhatSort.TagProperty.Album, PhatSort.TagProperty.None, PhatSort.TagProperty.Artist, PhatSort.TagProperty.None)
+        Sorter.Sort(Playlists, Albums, Artists, Genres)
+        Assert.Equal({"A", "B"}, Artists.Keys.Cast(Of String)())
+        Assert.Equal({"Band"}, Genres.Keys.Cast(Of String)())
     End Sub
 
     ''' <summary>

@@ -29,12 +29,13 @@ Public Class PlaylistTests
     End Sub
 
     Private Function ReadWinPlaylist(ByVal UseTags As Boolean) As List(Of Track)
-        IO.File.WriteAllText(Library & "/Lists/mix.wpl", "<?wpl version=""1.0""?>" & vbCrLf & "<smil><head>" & vbCrLf & "<title>Road Mix</title>" & vbCrLf & "</head><body><seq>" & vbCrLf & "<media src=""..\Music\a.wav""/>" & vbCrLf & "<media src=""..\Music\gone.mp3""/>" & vbCrLf & "</seq></body></smil>" & vbCrLf)
+        IO.File.WriteAllText(Library & "/Lists/mix.wpl", "<?wpl version=""1.0""?>" & vbCrLf & "<smil><head>" & vbCrLf & "<title>Road Mix</title>" & vbCrLf & "</head><body><seq>" & vbCrLf & "<media src=""..\Music\a.wav""/>" & vbCrLf & "<media src=""..\Music\gone.mp3""/>" & vbCrLf & "<media src=""here.mp3""/>" & vbCrLf & "<media src=""" & Library & "\Music\a.wav""/>" & vbCrLf & "</seq></body></smil>" & vbCrLf)
         WriteTaggedWave(Library & "/Music/a.wav")
+        IO.File.WriteAllText(Library & "/Lists/here.mp3", "here")
         Dim Reader As New WinPlaylist("")
         Dim Mix As Album = Reader.GetAlbumInfo(Library & "/Lists/mix.wpl")
         Assert.Equal("Road Mix", Mix.Name)
-        Assert.Equal(2, Mix.AlbumTracks)
+        Assert.Equal(4, Mix.AlbumTracks)
         Mix.AlbumKey = Library & "\Lists\mix.wpl"
         Mix.PlayListLocation = Mix.AlbumKey
         Return Reader.GetTrackInfo(Mix, UseTags).Cast(Of Track)().ToList()
@@ -43,11 +44,14 @@ Public Class PlaylistTests
     <Fact>
     Public Sub WinPlaylistGivesAlbumAndTracks()
         Dim Tracks As List(Of Track) = ReadWinPlaylist(False)
-        Assert.Equal(2, Tracks.Count)
+        Assert.Equal(4, Tracks.Count)
         Assert.Equal(Library & "/Music\a.wav", Tracks(0).TrackDMSLocation)
         Assert.Equal("a.wav", Tracks(0).TrackTitle)
         Assert.Equal("<Unknown>", Tracks(0).TrackArtist)
         Assert.Equal("<Track: gone.mp3 is missing!>", Tracks(1).TrackTitle)
+        ' A bare file name is found in the playlist's folder, and an absolute path as it is.
+        Assert.Equal("here.mp3", Tracks(2).TrackTitle)
+        Assert.Equal("a.wav", Tracks(3).TrackTitle)
     End Sub
 
     <Fact>

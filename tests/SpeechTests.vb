@@ -93,6 +93,12 @@ Public Class SpeechTests
         Dim Loaded As New PhoneticDictionary
         Assert.True(Loaded.LoadDictionary(Folder & "/saved.ini"))
         Assert.Equal("Zepp", Loaded.GetKeywordPhonetic("Zep"))
+        ' Saving fewer entries removes the old higher-numbered ones.
+        Loaded.Dictionary.Remove("Gnr")
+        Loaded.SaveDictionary()
+        Assert.Equal("none", Ini.GetString("Dictionary", "Dictionary_Keyword_2", "none"))
+        Assert.True(Loaded.LoadDictionary(Folder & "/saved.ini"))
+        Assert.Equal(1, Loaded.Dictionary.Count)
     End Sub
 
     <Fact>
@@ -102,8 +108,8 @@ Public Class SpeechTests
         Item.Keyword = "ACDC"
         Item.Phonetic = "A C D C"
         Dictionary.Dictionary.Add(Item, Item.Keyword)
-        Assert.Equal("best of a c d c vol2 v3 dot 5", Dictionary.GetPhonetics("Best of acdc Vol. 2 v3.5"))
-        Assert.Equal("MrBig", Dictionary.GetPhonetics("Mr. Big"))
+        Assert.Equal("best of a c d c vol 2 v3 dot 5", Dictionary.GetPhonetics("Best of acdc Vol. 2 v3.5"))
+        Assert.Equal("Mr Big", Dictionary.GetPhonetics("Mr. Big"))
         Dim Copy As PhoneticDictionary = Dictionary.Clone()
         CType(Copy.Dictionary(1), PhoneticItem).Phonetic = "changed"
         Assert.Equal("A C D C", Dictionary.GetKeywordPhonetic("ACDC"))
