@@ -763,7 +763,7 @@ Public Class DMSDatabase
     ''' Strips the nine characters Windows does not allow in file names, so "AC/DC: Live" becomes
     ''' "ACDC Live". All other characters pass through unchanged.
     ''' </summary>
-    Private Function ReplaceInvalidFileNameCharacters(ByVal SourceName As String) As String
+    Friend Shared Function ReplaceInvalidFileNameCharacters(ByVal SourceName As String) As String
         Dim Output As String = ""
         Output = SourceName.Replace("\", "")
         Output = Output.Replace("/", "")

@@ -195,11 +195,9 @@ Public Class PhatSort
                     TrackKey = TrackKey & CStr(TempSort.Count)
                 End While
 
-                If TempSort.Contains(TrackKey) = False Then
-                    Dim SubTrack As New Track(PassedApplicationPath, CurrentPlaylist.AlbumKey)
-                    SubTrack = CurrentTrack.Clone(CurrentPlaylist.AlbumKey)
-                    TempSort.Add(TrackKey, SubTrack)
-                End If
+                Dim SubTrack As New Track(PassedApplicationPath, CurrentPlaylist.AlbumKey)
+                SubTrack = CurrentTrack.Clone(CurrentPlaylist.AlbumKey)
+                TempSort.Add(TrackKey, SubTrack)
                 TrackIndex += 1
                 RaiseEvent ApplyingSortOrder(VIOTMode, PlaylistIndex, BasePlaylists.Count, TrackIndex, CurrentPlaylist.Tracks.Count)
             Next

@@ -267,9 +267,9 @@ Public Class Profile
 
                     If Not Cancelled Then
 
-                        ' Colons and the other characters not allowed in a folder name are removed,
-                        ' so "Disc: 1" becomes "Disc 1".
-                        LocalPath = m_CurrentMediaPath & "\" & String.Join("", tmpAlbum.Name.Replace(":", "").Split(System.IO.Path.GetInvalidFileNameChars))
+                        ' Colons and the other characters not allowed in a Windows folder name are
+                        ' removed, so "Disc: 1" becomes "Disc 1".
+                        LocalPath = m_CurrentMediaPath & "\" & DMSDatabase.ReplaceInvalidFileNameCharacters(tmpAlbum.Name)
                         If Not System.IO.Directory.Exists(LocalPath) Then
                             Try
                                 System.IO.Directory.CreateDirectory(LocalPath)
