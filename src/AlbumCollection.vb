@@ -28,10 +28,7 @@ Public Class AlbumCollection
         Get
             ' An out-of-range index returns Nothing instead of throwing.
             Try
-                Dim mresult As Album
-
-                mresult = CType(Me.BaseGet(Index), Album)
-                Return mresult
+                Return CType(Me.BaseGet(Index), Album)
             Catch ex As Exception
                 Return Nothing
             End Try

@@ -53,8 +53,7 @@ Public Class CachedAlbumContent
   ''' Returning Nothing supplies no customized cache key.
   ''' </summary>
   Public Overridable Function GetCustomizedCacheKey(ByVal request As RequestContext) As String Implements ICachedReport.GetCustomizedCacheKey
-    Dim key As String = Nothing
-    Return key
+    Return Nothing
   End Function
 
 End Class

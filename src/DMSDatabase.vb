@@ -202,16 +202,12 @@ Public Class DMSDatabase
                 osw.Flush()
                 osw.Close()
                 bs.Close()
-            Catch ex As Exception
-                Dim s As String
-                s = ex.Message
+            Catch
             End Try
             WriteAnnouncementFiles(BrowseType.BrowseMode_Albums, m_Albums)
             WriteAnnouncementFiles(BrowseType.BrowseMode_Artist, m_Artists)
             WriteAnnouncementFiles(BrowseType.BrowseMode_Genre, m_Genres)
-        Catch ex As Exception
-            Dim sAdios As String
-            sAdios = ex.Message
+        Catch
             If osw IsNot Nothing Then osw.Close()
             Throw
         End Try
@@ -357,9 +353,7 @@ Public Class DMSDatabase
                 bs.Flush()
                 bs.Close()
                 osw.Close()
-            Catch ex As Exception
-                Dim s As String
-                s = ex.Message
+            Catch
             End Try
 
             ' We've now built the Album database along with the Artist, genre and album
@@ -523,8 +517,7 @@ Public Class DMSDatabase
                     End If
                     If CurrentAlbum IsNot Nothing Then
                         If CurrentAlbum.Name.ToUpper.Trim.StartsWith(Chr(ASC)) = True Then
-                            Dim IndexBytes As Byte() = GetBytes(Z)
-                            bs.Write(IndexBytes)
+                            bs.Write(GetBytes(Z))
                             found = True
                             ' The next letter's search resumes from this index, which only holds
                             ' if the list order follows the first letters of Name.
@@ -534,8 +527,7 @@ Public Class DMSDatabase
                     End If
                 Next
                 If found = False Then
-                    Dim IndexBytes As Byte() = GetBytes(-1)
-                    bs.Write(IndexBytes)
+                    bs.Write(GetBytes(-1))
                 End If
             Next
             Try
@@ -553,8 +545,7 @@ Public Class DMSDatabase
     ''' the tabs and CRLF the caller appends.
     ''' </summary>
     Private Function GetBytes(ByVal SourceText As String) As Byte()
-        Dim byt() As Byte = Nothing
-        byt = System.Text.Encoding.UTF8.GetBytes(SourceText)
+        Dim byt() As Byte = System.Text.Encoding.UTF8.GetBytes(SourceText)
         If System.BitConverter.IsLittleEndian = False Then
             System.Array.Reverse(byt)
         End If
@@ -566,8 +557,7 @@ Public Class DMSDatabase
     ''' 258 gives 02 01 00 00.
     ''' </summary>
     Private Function GetBytes(ByVal SourceInteger As Integer) As Byte()
-        Dim byt() As Byte = Nothing
-        byt = System.BitConverter.GetBytes(SourceInteger)
+        Dim byt() As Byte = System.BitConverter.GetBytes(SourceInteger)
         If System.BitConverter.IsLittleEndian = False Then
             System.Array.Reverse(byt)
         End If
@@ -584,7 +574,6 @@ Public Class DMSDatabase
         Else
             AddTrack = m_Albums.Item(TrackItem.TrackAlbumName)
         End If
-        FoundTrack = New Track(m_ApplicationPath, AddTrack.AlbumKey)
         FoundTrack = TrackItem.Clone(AddTrack.AlbumKey)
         ' This is the 1-based position within the album, in the order tracks are added, which is
         ' playlist order.
@@ -624,8 +613,7 @@ Public Class DMSDatabase
             End If
             Dim bs As BinaryWriter = New BinaryWriter(osw)
             For Each TrackItem As Track In PlayList.Tracks
-                Dim IDBytes As Byte() = GetBytes(TrackItem.UniqueID)
-                bs.Write(IDBytes)
+                bs.Write(GetBytes(TrackItem.UniqueID))
             Next
             Try
                 bs.Flush()
@@ -677,8 +665,7 @@ Public Class DMSDatabase
         Else
             AddTrack = m_Artists.Item(TrackItem.TrackArtist)
         End If
-        Dim FoundTrack As Track = New Track(m_ApplicationPath, AddTrack.AlbumKey)
-        FoundTrack = TrackItem.Clone(AddTrack.AlbumKey)
+        Dim FoundTrack As Track = TrackItem.Clone(AddTrack.AlbumKey)
         ' This is the 1-based position within the artist, in the order tracks are added, which is
         ' playlist order.
         FoundTrack.TrackPosition = AddTrack.Tracks.Count + 1
@@ -698,8 +685,7 @@ Public Class DMSDatabase
         Else
             AddTrack = m_Genres.Item(GenreName)
         End If
-        Dim FoundTrack As Track = New Track(m_ApplicationPath, GenreName)
-        FoundTrack = TrackItem.Clone(GenreName)
+        Dim FoundTrack As Track = TrackItem.Clone(GenreName)
         FoundTrack.TrackPosition = AddTrack.Tracks.Count + 1
         AddTrack.Tracks.Add(FoundTrack)
     End Sub
@@ -745,11 +731,10 @@ Public Class DMSDatabase
         ' Two names that differ only in removed characters share one .wav, so only the first gets
         ' generated. Progress only advances when a file is generated.
         For Each AlbumItem As Album In SourceCollection.Values
-            Dim PlaylistName As String = AlbumItem.Name
             Dim AnnouncementFileName As String = m_DMSPath & "TTS\" & ReplaceInvalidFileNameCharacters(AlbumItem.Name) & ".wav"
             If Not System.IO.File.Exists(AnnouncementFileName) Then
                 Dim opd As PhoneticDictionary = New PhoneticDictionary
-                Dim PlayListNamePhoneticced As String = opd.GetPhonetics(PlaylistName)
+                Dim PlayListNamePhoneticced As String = opd.GetPhonetics(AlbumItem.Name)
                 Dim tts As TTS = New TTS
                 tts.GenerateSpeech(m_TTSVoice, PlayListNamePhoneticced, m_TTSRate, AnnouncementFileName, m_TTSFormat)
                 If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressBar.Value += 1

@@ -141,9 +141,8 @@ Public Class PhatSort
         End If
 
         'Add the track
-        Dim PhatTrack As New Track(PassedApplicationPath, ModifiedPlaylist.AlbumKey)
         'copy from the playlist item to the playlist
-        PhatTrack = PlayListItem.Clone(ModifiedPlaylist.AlbumKey)
+        Dim PhatTrack As Track = PlayListItem.Clone(ModifiedPlaylist.AlbumKey)
         ' Positions are 1-based and follow the order in which tracks arrive in this playlist.
         PhatTrack.TrackPosition = ModifiedPlaylist.Tracks.Count + 1
         ModifiedPlaylist.Tracks.Add(PhatTrack)
@@ -195,8 +194,7 @@ Public Class PhatSort
                     TrackKey = TrackKey & CStr(TempSort.Count)
                 End While
 
-                Dim SubTrack As New Track(PassedApplicationPath, CurrentPlaylist.AlbumKey)
-                SubTrack = CurrentTrack.Clone(CurrentPlaylist.AlbumKey)
+                Dim SubTrack As Track = CurrentTrack.Clone(CurrentPlaylist.AlbumKey)
                 TempSort.Add(TrackKey, SubTrack)
                 TrackIndex += 1
                 RaiseEvent ApplyingSortOrder(VIOTMode, PlaylistIndex, BasePlaylists.Count, TrackIndex, CurrentPlaylist.Tracks.Count)
@@ -365,7 +363,7 @@ Public Class PhoneticDictionary
     End Function
 
     Public Function GetPhonetics(ByVal SourcePhrase As String) As String
-        Dim FixedPhonetic As String = CType(SourcePhrase.Clone, String)
+        Dim FixedPhonetic As String = SourcePhrase
 
         ' ". " becomes a space first so that sentence breaks and abbreviations are not spoken as
         ' "dot". "Vol. 2" becomes "Vol 2", while "3.5" becomes "3 dot 5".

@@ -72,7 +72,6 @@ Public Class Profile
         m_ProfilePath = m_DMSDrive.Name & "Profiles\" & ProfileName & "\"
         If Not m_DMSDrive Is Nothing Then
             If m_DMSDrive.IsReady Then
-                Dim PBXCount As Integer
                 Dim Profiles As String = m_DMSDrive.Name & "Profiles\Profiles.ini"
                 modCommon.EnsureFilePathExists(Profiles)
                 m_IniReader = New IniFile(Profiles)
@@ -101,14 +100,13 @@ Public Class Profile
 
                 'Create this profile manager variable 
                 m_PMMDatabase = New DMSDatabase
-                Dim DBName As String = DMSDatabaseName
                 ' A failure to create the media folder is ignored here, and loading goes on.
                 Try
                     TestPaths(m_CurrentDMSPath, m_CurrentMediaPath)
                 Catch ex As Exception
 
                 End Try
-                PBXCount = ReadProfilePBXs(m_DMSDrive.Name & "Profiles\" & ProfileName, m_BassStartupPath)
+                ReadProfilePBXs(m_DMSDrive.Name & "Profiles\" & ProfileName, m_BassStartupPath)
 
                 SynchTest()
             Else
@@ -198,7 +196,7 @@ Public Class Profile
             'Testing whether the profile has been synched - basically checking whether the media path has been created or not.
             If m_CurrentMediaPath > "" Then
                 Dim tmpArray() As String = System.IO.Directory.GetDirectories(m_CurrentMediaPath)
-                Dim DirectoryCount As Object = tmpArray.Length
+                Dim DirectoryCount As Integer = tmpArray.Length
                 If DirectoryCount = 0 Then
                     If m_Albums.Count > 0 Then
 
@@ -590,7 +588,7 @@ Public Class Profile
         Dim Resources As System.Array = GetListOfEmbeddedResources()
         Dim I As Long
         For I = LBound(Resources) To UBound(Resources)
-            If UCase(Resources(I).ToString.ToUpper) = "CalraTra.DMSManager.PMMDatabase.txt".ToUpper Then
+            If Resources(I).ToString.ToUpper = "CalraTra.DMSManager.PMMDatabase.txt".ToUpper Then
                 Dim m_ExecutingAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
                 Dim strmSchema As System.IO.Stream = m_ExecutingAssembly.GetManifestResourceStream(Resources(I).ToString)
                 Dim strmReader As New System.IO.StreamReader(strmSchema)
@@ -665,7 +663,6 @@ Public Class Profile
         Dim StatusCount As Integer = Status.GetInteger("Phatbox", "modification", 0)
         StatusCount += 1
         Status.WriteInteger("Phatbox", "modification", StatusCount)
-        Status = Nothing
     End Sub
 
 End Class

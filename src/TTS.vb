@@ -21,12 +21,11 @@ Public Class TTS
     ''' </summary>
     Public Sub GetFormats(ByVal ObjectToPopulate As Object)
         Dim intCount As Integer
-        Dim intIndex As Integer
         If TypeOf ObjectToPopulate Is ComboBox Or TypeOf ObjectToPopulate Is ListBox Then
             ObjectToPopulate.items.clear()
             For intCount = m_OutputFormats.GetLowerBound(0) To m_OutputFormats.GetUpperBound(0)
                 'Each Format in m_OutputFormats
-                intIndex = ObjectToPopulate.items.add(m_OutputFormats(intCount))
+                ObjectToPopulate.items.add(m_OutputFormats(intCount))
             Next
 
         End If
@@ -43,7 +42,6 @@ Public Class TTS
                                     Optional ByVal DefaultAudioFormat As Integer = 30) As Boolean
         Dim oVoice As New SpeechLib.SpVoice
         TTSVoice = oVoice
-        Dim SpeechFlags As SpeechLib.SpeechVoiceSpeakFlags = SpeechLib.SpeechVoiceSpeakFlags.SVSFlagsAsync
         Dim voices As SpeechLib.ISpeechObjectTokens = oVoice.GetVoices("", "")
         For Each token As SpeechLib.ISpeechObjectToken In voices
             ' Voices are matched on their description, ignoring case. If none matches, the default
@@ -56,7 +54,6 @@ Public Class TTS
         Dim fileMode As SpeechLib.SpeechStreamFileMode = SpeechLib.SpeechStreamFileMode.SSFMCreateForWrite
         Dim WaveStream As New SpeechLib.SpFileStream
         Dim oAudioFormat As New SpeechLib.SpAudioFormat
-        Dim x As Integer
         ' SVSFIsXML makes SAPI read markup in SpeechText as XML tags.
         Dim SFlags As SpeechLib.SpeechVoiceSpeakFlags = SpeechLib.SpeechVoiceSpeakFlags.SVSFIsXML
         ' -1 is the SelectedIndex a list reports with nothing selected, so it falls back to the
@@ -75,7 +72,7 @@ Public Class TTS
                 oVoice.AudioOutputStream = WaveStream
                 oVoice.Rate = SpeechRate
 
-                x = oVoice.Speak(SpeechText, SFlags)
+                oVoice.Speak(SpeechText, SFlags)
                 ' The stream is closed only after speaking finishes. There is no timeout, so this
                 ' call blocks until SAPI is done.
                 oVoice.WaitUntilDone(System.Threading.Timeout.Infinite)
