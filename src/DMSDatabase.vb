@@ -166,15 +166,15 @@ Public Class DMSDatabase
         Try
             osw = New FileStream(DMSPath & "tracks.dat", FileMode.Create)
             Dim bs As BinaryWriter = New BinaryWriter(osw)
-            Dim overallTrackCount As Integer = 0
+            Dim PlaylistNumber As Integer = 0
             For Each pList As Album In m_Playlists
                 ' Incremented once per playlist, so each record carries the 1-based playlist
                 ' number of its track.
-                overallTrackCount += 1
+                PlaylistNumber += 1
                 For Each TrackItem As Track In pList.Tracks
-                    Dim TrackID As Integer = 0
-                    Dim PlaylistPosition As Integer = 0
-                    Dim bPlaylistID As Byte() = GetBytes(overallTrackCount)
+                    Dim GroupID As Integer = 0
+                    Dim GroupPosition As Integer = 0
+                    Dim bPlaylistID As Byte() = GetBytes(PlaylistNumber)
                     Dim bPlaylistPosition As Byte() = GetBytes(TrackItem.TrackPosition)
                     ' Each tracks.dat record is eight little-endian Int32 values (32 bytes). They
                     ' are the playlist number and the position in the playlist, then ID and
@@ -183,15 +183,15 @@ Public Class DMSDatabase
                     bs.Write(bPlaylistPosition)
                     ' Each lookup scans every grouped track, so this loop costs roughly tracks
                     ' times grouped tracks.
-                    GetTrackInMode(TrackItem.UniqueID, m_Genres, TrackID, PlaylistPosition)
-                    bs.Write(GetBytes(TrackID))
-                    bs.Write(GetBytes(PlaylistPosition))
-                    GetTrackInMode(TrackItem.UniqueID, m_Artists, TrackID, PlaylistPosition)
-                    bs.Write(GetBytes(TrackID))
-                    bs.Write(GetBytes(PlaylistPosition))
-                    GetTrackInMode(TrackItem.UniqueID, m_Albums, TrackID, PlaylistPosition)
-                    bs.Write(GetBytes(TrackID))
-                    bs.Write(GetBytes(PlaylistPosition))
+                    GetTrackInMode(TrackItem.UniqueID, m_Genres, GroupID, GroupPosition)
+                    bs.Write(GetBytes(GroupID))
+                    bs.Write(GetBytes(GroupPosition))
+                    GetTrackInMode(TrackItem.UniqueID, m_Artists, GroupID, GroupPosition)
+                    bs.Write(GetBytes(GroupID))
+                    bs.Write(GetBytes(GroupPosition))
+                    GetTrackInMode(TrackItem.UniqueID, m_Albums, GroupID, GroupPosition)
+                    bs.Write(GetBytes(GroupID))
+                    bs.Write(GetBytes(GroupPosition))
                     ' Value steps once per listed track against a Maximum of TotalTrackCount.
                     ' Going past Maximum throws, and the outer Catch then skips the announcement
                     ' files and passes the failure on.
@@ -217,19 +217,19 @@ Public Class DMSDatabase
     ''' Looks up a track by UniqueID in one group collection. It returns the group's ID and the
     ''' track's position within that group.
     ''' </summary>
-    Private Sub GetTrackInMode(ByVal TrackID As Integer, ByVal CollectionType As SortedList, ByRef DiscID As Integer, ByRef PlaylistPosition As Integer)
+    Private Sub GetTrackInMode(ByVal TrackID As Integer, ByVal GroupCollection As SortedList, ByRef GroupID As Integer, ByRef GroupPosition As Integer)
         Dim ID As Integer = 0
-        DiscID = -1
-        PlaylistPosition = -1
+        GroupID = -1
+        GroupPosition = -1
         ' IDs are 1-based positions in Values order. This is the same numbering the ID loops in
         ' WriteTracksDB use to name the .idx files, so both must walk the collections in the same
         ' order. A track not found here yields -1 for both outputs.
-        For Each AlbumItem As Album In CollectionType.Values
+        For Each AlbumItem As Album In GroupCollection.Values
             ID += 1
             For Each TrackItem As Track In AlbumItem.Tracks
                 If TrackItem.UniqueID = TrackID Then
-                    DiscID = ID
-                    PlaylistPosition = TrackItem.TrackPosition
+                    GroupID = ID
+                    GroupPosition = TrackItem.TrackPosition
                     Exit Sub
                 End If
             Next
@@ -240,7 +240,7 @@ Public Class DMSDatabase
         Dim TotalTrackCount As Integer = 0
         ' The array starts with one zero entry, so with no tracks at all tracks.idx still gets a
         ' single 0 after the count.
-        Dim tmpIntegerArray As Integer() = New Integer() {0}
+        Dim TrackOffsets As Integer() = New Integer() {0}
         Dim PlaylistCount As Integer = 0
         Dim TrackCount As Integer = 0
         Dim osw As FileStream = Nothing
@@ -297,11 +297,11 @@ Public Class DMSDatabase
                                 BuildAlbumData(TrackItem)
                             End If
                         End If
-                        ReDim Preserve tmpIntegerArray(TotalTrackCount - 1)
+                        ReDim Preserve TrackOffsets(TotalTrackCount - 1)
                         ' This is the offset of this track's line in tracks.db, taken before the
                         ' line is written. tracks.idx stores these offsets in track order, so if
                         ' the first line is 120 bytes long the second entry is 120.
-                        tmpIntegerArray((TotalTrackCount - 1)) = CInt(osw.Length)
+                        TrackOffsets((TotalTrackCount - 1)) = CInt(osw.Length)
                         Dim Out As String = TrackItem.TrackDMSLocation
                         ' Drops the first three characters (a drive such as "E:\") and maps the
                         ' rest under /dos/data/ with forward slashes. For example,
@@ -324,9 +324,9 @@ Public Class DMSDatabase
                         ' or rate only affects new names.
                         If Not System.IO.File.Exists(AnnouncementFileName) Then
                             Dim opd As PhoneticDictionary = New PhoneticDictionary
-                            Dim PlayListNamePhoneticced As String = opd.GetPhonetics(TrackItem.TrackTitle)
+                            Dim PhoneticName As String = opd.GetPhonetics(TrackItem.TrackTitle)
                             Dim tts As TTS = New TTS
-                            tts.GenerateSpeech(m_TTSVoice, PlayListNamePhoneticced, m_TTSRate, AnnouncementFileName, m_TTSFormat)
+                            tts.GenerateSpeech(m_TTSVoice, PhoneticName, m_TTSRate, AnnouncementFileName, m_TTSFormat)
                         End If
                         If m_TinyProgressBar IsNot Nothing Then m_TinyProgressBar.Value += 1
                         If m_TinyProgressBar IsNot Nothing Then m_TinyProgressBar.Parent.Refresh()
@@ -426,7 +426,7 @@ Public Class DMSDatabase
             End If
             Throw
         End Try
-        Return tmpIntegerArray
+        Return TrackOffsets
     End Function
 
     ''' <summary>
@@ -451,17 +451,17 @@ Public Class DMSDatabase
             osw = New FileStream(PListPath & fname, FileMode.Create)
             Dim bs As BinaryWriter = New BinaryWriter(osw)
             ' Let's get the number of names
-            Dim lenDaList As ICollection = Nothing
+            Dim AlbumList As ICollection = Nothing
             ' Grouped files start with the number of entries. The root file has no count, only
             ' each playlist's track count.
             If BrowsingType <> BrowseType.BrowseMode_RootAlbums Then
-                lenDaList = SourceAlbumCollection.Values
-                bs.Write(GetBytes(lenDaList.Count))
+                AlbumList = SourceAlbumCollection.Values
+                bs.Write(GetBytes(AlbumList.Count))
             Else
-                lenDaList = SourceAlbumCollection
+                AlbumList = SourceAlbumCollection
             End If
-            For Each TrackItem As Album In lenDaList
-                bs.Write(GetBytes(TrackItem.Tracks.Count))
+            For Each AlbumItem As Album In AlbumList
+                bs.Write(GetBytes(AlbumItem.Tracks.Count))
             Next
             Try
                 bs.Flush()
@@ -492,23 +492,23 @@ Public Class DMSDatabase
             Dim bs As BinaryWriter = New BinaryWriter(osw)
             Dim IndexList As SortedList = Nothing
             Dim SimpleList As Collection = Nothing
-            Dim FirstRejoin As Integer = 0
+            Dim LastIndex As Integer = 0
             If BrowsingType <> BrowseType.BrowseMode_RootAlbums Then
                 IndexList = CType(SourceAlbumCollection, SortedList)
-                FirstRejoin = SourceAlbumCollection.count - 1
+                LastIndex = SourceAlbumCollection.count - 1
             Else
                 SimpleList = CType(SourceAlbumCollection, Collection)
-                FirstRejoin = SourceAlbumCollection.count
+                LastIndex = SourceAlbumCollection.count
             End If
             Dim LastLetterIndex As Integer = 0
             ' alpha.db holds 26 Int32 entries, one per letter from A to Z. Each is the 0-based
             ' index of the first entry whose trimmed, upper-cased name starts with that letter, or
             ' -1 if none does. Names starting with anything else never appear. For example,
             ' "Abba", "Beck", "Cream" give 0, 1, 2, then -1 for D to Z.
-            For ASC As Integer = 65 To 90
+            For LetterCode As Integer = 65 To 90
                 Dim found As Boolean = False
                 If BrowsingType = BrowseType.BrowseMode_RootAlbums Then LastLetterIndex = 0
-                For Z As Integer = LastLetterIndex To FirstRejoin
+                For Z As Integer = LastLetterIndex To LastIndex
                     Dim CurrentAlbum As Album = Nothing
                     If BrowsingType <> BrowseType.BrowseMode_RootAlbums Then
                         CurrentAlbum = IndexList.GetByIndex(Z)
@@ -516,7 +516,7 @@ Public Class DMSDatabase
                         CurrentAlbum = SimpleList.Item(Z)
                     End If
                     If CurrentAlbum IsNot Nothing Then
-                        If CurrentAlbum.Name.ToUpper.Trim.StartsWith(Chr(ASC)) = True Then
+                        If CurrentAlbum.Name.ToUpper.Trim.StartsWith(Chr(LetterCode)) = True Then
                             bs.Write(GetBytes(Z))
                             found = True
                             ' The next letter's search resumes from this index, which only holds
@@ -565,20 +565,20 @@ Public Class DMSDatabase
     End Function
 
     Private Sub BuildAlbumData(ByVal TrackItem As Track)
-        Dim AddTrack As Album = Nothing
-        Dim FoundTrack As Track = Nothing
+        Dim GroupAlbum As Album = Nothing
+        Dim GroupTrack As Track = Nothing
         If (m_Albums.Contains(TrackItem.TrackAlbumName) = False) Then
-            AddTrack = New Album(m_ApplicationPath)
-            AddTrack.Name = TrackItem.TrackAlbumName
-            m_Albums.Add(AddTrack)
+            GroupAlbum = New Album(m_ApplicationPath)
+            GroupAlbum.Name = TrackItem.TrackAlbumName
+            m_Albums.Add(GroupAlbum)
         Else
-            AddTrack = m_Albums.Item(TrackItem.TrackAlbumName)
+            GroupAlbum = m_Albums.Item(TrackItem.TrackAlbumName)
         End If
-        FoundTrack = TrackItem.Clone(AddTrack.AlbumKey)
+        GroupTrack = TrackItem.Clone(GroupAlbum.AlbumKey)
         ' This is the 1-based position within the album, in the order tracks are added, which is
         ' playlist order.
-        FoundTrack.TrackPosition = AddTrack.Tracks.Count + 1
-        AddTrack.Tracks.Add(FoundTrack)
+        GroupTrack.TrackPosition = GroupAlbum.Tracks.Count + 1
+        GroupAlbum.Tracks.Add(GroupTrack)
     End Sub
 
     ''' <summary>
@@ -657,37 +657,37 @@ Public Class DMSDatabase
     End Sub
 
     Private Sub BuildArtistData(ByVal TrackItem As Track)
-        Dim AddTrack As Album = Nothing
+        Dim GroupAlbum As Album = Nothing
         If (m_Artists.Contains(TrackItem.TrackArtist) = False) Then
-            AddTrack = New Album(m_ApplicationPath)
-            AddTrack.Name = TrackItem.TrackArtist
-            m_Artists.Add(AddTrack)
+            GroupAlbum = New Album(m_ApplicationPath)
+            GroupAlbum.Name = TrackItem.TrackArtist
+            m_Artists.Add(GroupAlbum)
         Else
-            AddTrack = m_Artists.Item(TrackItem.TrackArtist)
+            GroupAlbum = m_Artists.Item(TrackItem.TrackArtist)
         End If
-        Dim FoundTrack As Track = TrackItem.Clone(AddTrack.AlbumKey)
+        Dim GroupTrack As Track = TrackItem.Clone(GroupAlbum.AlbumKey)
         ' This is the 1-based position within the artist, in the order tracks are added, which is
         ' playlist order.
-        FoundTrack.TrackPosition = AddTrack.Tracks.Count + 1
-        AddTrack.Tracks.Add(FoundTrack)
+        GroupTrack.TrackPosition = GroupAlbum.Tracks.Count + 1
+        GroupAlbum.Tracks.Add(GroupTrack)
     End Sub
 
     Private Sub BuildGenreData(ByVal TrackItem As Track, ByVal GenreName As String)
-        Dim AddTrack As Album = Nothing
+        Dim GroupAlbum As Album = Nothing
         ' Tracks take the genre of their playlist, and an empty genre is grouped as
         ' "Unclassified".
         If GenreName = "" Then GenreName = "Unclassified"
 
         If (m_Genres.Contains(GenreName) = False) Then
-            AddTrack = New Album(m_ApplicationPath)
-            AddTrack.Name = GenreName
-            m_Genres.Add(AddTrack)
+            GroupAlbum = New Album(m_ApplicationPath)
+            GroupAlbum.Name = GenreName
+            m_Genres.Add(GroupAlbum)
         Else
-            AddTrack = m_Genres.Item(GenreName)
+            GroupAlbum = m_Genres.Item(GenreName)
         End If
-        Dim FoundTrack As Track = TrackItem.Clone(GenreName)
-        FoundTrack.TrackPosition = AddTrack.Tracks.Count + 1
-        AddTrack.Tracks.Add(FoundTrack)
+        Dim GroupTrack As Track = TrackItem.Clone(GenreName)
+        GroupTrack.TrackPosition = GroupAlbum.Tracks.Count + 1
+        GroupAlbum.Tracks.Add(GroupTrack)
     End Sub
 
 
@@ -734,9 +734,9 @@ Public Class DMSDatabase
             Dim AnnouncementFileName As String = m_DMSPath & "TTS\" & ReplaceInvalidFileNameCharacters(AlbumItem.Name) & ".wav"
             If Not System.IO.File.Exists(AnnouncementFileName) Then
                 Dim opd As PhoneticDictionary = New PhoneticDictionary
-                Dim PlayListNamePhoneticced As String = opd.GetPhonetics(AlbumItem.Name)
+                Dim PhoneticName As String = opd.GetPhonetics(AlbumItem.Name)
                 Dim tts As TTS = New TTS
-                tts.GenerateSpeech(m_TTSVoice, PlayListNamePhoneticced, m_TTSRate, AnnouncementFileName, m_TTSFormat)
+                tts.GenerateSpeech(m_TTSVoice, PhoneticName, m_TTSRate, AnnouncementFileName, m_TTSFormat)
                 If m_CurrentProgressBar IsNot Nothing Then m_CurrentProgressBar.Value += 1
                 If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Refresh()
                 If m_CurrentProgressLabel IsNot Nothing Then m_CurrentProgressLabel.Parent.Refresh()

@@ -10,7 +10,7 @@ Public Class PhatSort
     Private ArtistLink As TagProperty = TagProperty.Artist
     Private ArtistSubSort As TagProperty = TagProperty.Album
     Private GenreLink As TagProperty = TagProperty.Genre
-    Private GenreSubsort As TagProperty = TagProperty.Album
+    Private GenreSubSort As TagProperty = TagProperty.Album
 
     Private PassedApplicationPath As String = ""
 
@@ -38,7 +38,7 @@ Public Class PhatSort
         ArtistLink = ArtistLinkType
         ArtistSubSort = ArtistSortBy
         GenreLink = GenreLinkType
-        GenreSubsort = GenreSortBy
+        GenreSubSort = GenreSortBy
 
         PassedApplicationPath = ApplicationPath
     End Sub
@@ -110,7 +110,7 @@ Public Class PhatSort
         If ArtistSubSort <> TagProperty.None Then SubSort(VIOTArtists, ArtistSubSort, VIOTModeType.Artist)
 
         RaiseEvent ApplyingSortOrder(VIOTModeType.Genre, 0, 0, 0, 0)
-        If GenreSubsort <> TagProperty.None Then SubSort(VIOTGenres, GenreSubsort, VIOTModeType.Genre)
+        If GenreSubSort <> TagProperty.None Then SubSort(VIOTGenres, GenreSubSort, VIOTModeType.Genre)
 
         'Return the sorted albums in the VIOT
         ReturnedAlbums = VIOTAlbums : ReturnedArtists = VIOTArtists : ReturnedGenres = VIOTGenres
@@ -219,7 +219,7 @@ Public Class PhatSortOptions
     Private ArtistLink As PhatSort.TagProperty = PhatSort.TagProperty.Artist
     Private ArtistSubSort As PhatSort.TagProperty = PhatSort.TagProperty.Album
     Private GenreLink As PhatSort.TagProperty = PhatSort.TagProperty.Genre
-    Private GenreSubsort As PhatSort.TagProperty = PhatSort.TagProperty.Album
+    Private GenreSubSort As PhatSort.TagProperty = PhatSort.TagProperty.Album
     Private PhatSortEnabled As Boolean = False
 
     Public Property AlbumLinkType() As PhatSort.TagProperty
@@ -269,10 +269,10 @@ Public Class PhatSortOptions
 
     Public Property GenreSortBy() As PhatSort.TagProperty
         Get
-            Return GenreSubsort
+            Return GenreSubSort
         End Get
         Set(ByVal Value As PhatSort.TagProperty)
-            GenreSubsort = Value
+            GenreSubSort = Value
         End Set
     End Property
 

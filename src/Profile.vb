@@ -140,14 +140,14 @@ Public Class Profile
             m_Albums = New AlbumCollection
 
             'OK we should have an array of pbx files selected 
-            Dim m_PBXManager As New PBXManager(m_BassStartupPath)
+            Dim oPBXManager As New PBXManager(m_BassStartupPath)
             Dim PBXLocation As String
             For fileCursor = Files.GetLowerBound(0) To Files.GetUpperBound(0)
                 ' Only the number of .pbx files found is used. The files actually read are always
                 ' P0.pbx up to P(n-1).pbx, so three files of any names give P0.pbx, P1.pbx and
                 ' P2.pbx.
                 PBXLocation = "P" & fileCursor & ".pbx"
-                Dim WorkingAlbum As Album = m_PBXManager.GetAlbumInfo(ProfilePBXPath, PBXLocation, m_DMSDrive, False)
+                Dim WorkingAlbum As Album = oPBXManager.GetAlbumInfo(ProfilePBXPath, PBXLocation, m_DMSDrive, False)
                 If Not WorkingAlbum Is Nothing Then
                     WorkingAlbum.Album_PBXLocation = ProfilePBXPath & "\" & PBXLocation
                     ' AlbumPosition is 1-based while the file index and the default name are
@@ -508,13 +508,13 @@ Public Class Profile
     Private Sub WriteLocalDMSM3u(ByVal SourceM3uFile As String, ByVal DestinationLocation As String)
         Dim NewM3u As String
 
-        Dim oRadFileReader As System.IO.StreamReader
-        Dim oRadFileWriter As System.IO.StreamWriter
+        Dim oM3uReader As System.IO.StreamReader
+        Dim oM3uWriter As System.IO.StreamWriter
 
-        oRadFileReader = New System.IO.StreamReader(SourceM3uFile, System.Text.Encoding.Default)
+        oM3uReader = New System.IO.StreamReader(SourceM3uFile, System.Text.Encoding.Default)
         Dim tmpFileBits() As String
-        Dim ReadM3u As String = oRadFileReader.ReadToEnd
-        oRadFileReader.Close()
+        Dim ReadM3u As String = oM3uReader.ReadToEnd
+        oM3uReader.Close()
         ' The file name is the text after the last backslash, so "X:\a\b\list.m3u" gives
         ' "list.m3u".
         tmpFileBits = SourceM3uFile.Split("\")
@@ -529,11 +529,11 @@ Public Class Profile
         End If
         ' Output is always code page 1252, while the input was read with the system ANSI code
         ' page. Where those two differ, characters can change on the way through.
-        Dim m3u8UTF As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
+        Dim m3uEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
         ' Append is False, so an existing playlist of the same name is replaced.
-        oRadFileWriter = New System.IO.StreamWriter(DestinationLocation & "\_DMS_Playlists\" & LocalFile, False, m3u8UTF)
-        oRadFileWriter.Write(NewM3u)
-        oRadFileWriter.Close()
+        oM3uWriter = New System.IO.StreamWriter(DestinationLocation & "\_DMS_Playlists\" & LocalFile, False, m3uEncoding)
+        oM3uWriter.Write(NewM3u)
+        oM3uWriter.Close()
     End Sub
     Private Sub WriteLocalM3u(ByVal vAlbum As Album, ByVal SourceM3uFile As String, ByVal DestinationLocation As String, ByVal DestinationAlbumPath As String)
         'Writes a local version of the playlist so that the local iPod or portable media player is able to cope with the files
@@ -541,14 +541,14 @@ Public Class Profile
 
         'Open the file for writing
         Dim NewM3u As String
-        Dim oRadFileReader As System.IO.StreamReader
-        Dim oRadFileWriter As System.IO.StreamWriter
+        Dim oM3uReader As System.IO.StreamReader
+        Dim oM3uWriter As System.IO.StreamWriter
 
-        oRadFileReader = New System.IO.StreamReader(SourceM3uFile, System.Text.Encoding.Default)
+        oM3uReader = New System.IO.StreamReader(SourceM3uFile, System.Text.Encoding.Default)
         Dim tmpFileBits() As String
         Dim LocalFile As String
-        Dim ReadM3u As String = oRadFileReader.ReadToEnd
-        oRadFileReader.Close()
+        Dim ReadM3u As String = oM3uReader.ReadToEnd
+        oM3uReader.Close()
         tmpFileBits = SourceM3uFile.Split("\")
         LocalFile = tmpFileBits(tmpFileBits.GetUpperBound(0)).Replace("\", "")
 
@@ -568,10 +568,10 @@ Public Class Profile
         If Not System.IO.Directory.Exists(DestinationLocation & "\_Local_Playlists\") Then
             System.IO.Directory.CreateDirectory(DestinationLocation & "\_Local_Playlists\")
         End If
-        Dim m3u8UTF As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
-        oRadFileWriter = New System.IO.StreamWriter(DestinationLocation & "\_Local_Playlists\" & LocalFile, False, m3u8UTF)
-        oRadFileWriter.Write(NewM3u)
-        oRadFileWriter.Close()
+        Dim m3uEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
+        oM3uWriter = New System.IO.StreamWriter(DestinationLocation & "\_Local_Playlists\" & LocalFile, False, m3uEncoding)
+        oM3uWriter.Write(NewM3u)
+        oM3uWriter.Close()
 
     End Sub
     Private Function GetListOfEmbeddedResources() As System.Array
@@ -589,8 +589,8 @@ Public Class Profile
         Dim I As Long
         For I = LBound(Resources) To UBound(Resources)
             If Resources(I).ToString.ToUpper = "CalraTra.DMSManager.PMMDatabase.txt".ToUpper Then
-                Dim m_ExecutingAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
-                Dim strmSchema As System.IO.Stream = m_ExecutingAssembly.GetManifestResourceStream(Resources(I).ToString)
+                Dim executingAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
+                Dim strmSchema As System.IO.Stream = executingAssembly.GetManifestResourceStream(Resources(I).ToString)
                 Dim strmReader As New System.IO.StreamReader(strmSchema)
                 ResourceAsString = strmReader.ReadToEnd
                 Exit For

@@ -21,7 +21,7 @@ Public Class WinPlaylist
         ' therefore split on CR, and each piece after the first keeps a leading LF, which Trim
         ' removes here.
         split = bufferString.Split(vbCrLf)
-        Dim temp As New Album(m_BassStartupPath)
+        Dim playlistAlbum As New Album(m_BassStartupPath)
         Dim currentelem As Integer = -1
         Dim currentTrack As Integer = 0
         For currentelem = split.GetLowerBound(0) To split.GetUpperBound(0)
@@ -30,14 +30,14 @@ Public Class WinPlaylist
                 If split(currentelem).Trim.StartsWith("<title>", StringComparison.OrdinalIgnoreCase) Then
                     split(currentelem) = System.Text.RegularExpressions.Regex.Replace(split(currentelem), "<title>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
                     split(currentelem) = System.Text.RegularExpressions.Regex.Replace(split(currentelem), "</title>", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-                    temp.Name = split(currentelem).Trim
+                    playlistAlbum.Name = split(currentelem).Trim
                 ElseIf split(currentelem).Trim.StartsWith("<media src") Then
                     currentTrack += 1
                 End If
             End If
         Next
-        temp.AlbumTracks = currentTrack
-        Return temp
+        playlistAlbum.AlbumTracks = currentTrack
+        Return playlistAlbum
     End Function
     Public Function GetTrackInfo(ByVal CurrentAlbum As Album, ByVal bUseID3Info As Boolean) As TrackCollection
         Dim bufferString As String
@@ -46,15 +46,15 @@ Public Class WinPlaylist
         split = bufferString.Split(vbCrLf)
         Dim currentelem As Integer = -1, currentTrack As Integer = 0
         Dim filepath As String
-        Dim ffile As String
+        Dim mediaFolder As String
         Dim finfo As IO.FileInfo
         Dim temptrack As Track
         Dim artistname As String
         Dim trackCollection As New TrackCollection
         Dim isUnknown As Boolean
-        Dim unknownFileName As String
+        Dim mediaFileName As String
         Dim dirBase As String
-        Dim d As IO.DirectoryInfo
+        Dim mediaDirectory As IO.DirectoryInfo
         ' Relative media paths are resolved from the folder part of AlbumKey. An AlbumKey without
         ' "\" throws here.
         dirBase = CurrentAlbum.AlbumKey.Substring(0, CurrentAlbum.AlbumKey.LastIndexOf("\"))
@@ -78,12 +78,12 @@ Public Class WinPlaylist
                     ' Both parts need a "\", so a bare file name is taken from the playlist's own
                     ' folder. For example, "..\Music\a.mp3" gives "\a.mp3" and "..\Music".
                     If split(currentelem).IndexOf("\") = -1 Then split(currentelem) = ".\" & split(currentelem)
-                    unknownFileName = split(currentelem).Substring(split(currentelem).LastIndexOf("\"))
-                    ffile = split(currentelem).Substring(0, split(currentelem).LastIndexOf("\")).Trim
+                    mediaFileName = split(currentelem).Substring(split(currentelem).LastIndexOf("\"))
+                    mediaFolder = split(currentelem).Substring(0, split(currentelem).LastIndexOf("\")).Trim
                     ' DirectoryInfo resolves "..", so with dirBase D:\Lib\Lists the path becomes
                     ' D:\Lib\Music\a.mp3. An absolute folder such as E:\Music is taken as it is.
-                    d = New IO.DirectoryInfo(IO.Path.Combine(dirBase, ffile))
-                    filepath = d.FullName & unknownFileName
+                    mediaDirectory = New IO.DirectoryInfo(IO.Path.Combine(dirBase, mediaFolder))
+                    filepath = mediaDirectory.FullName & mediaFileName
                     finfo = New IO.FileInfo(filepath)
                     temptrack = New Track(m_BassStartupPath, CurrentAlbum.AlbumKey)
                     isUnknown = False
