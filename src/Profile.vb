@@ -38,7 +38,6 @@ Public Class Profile
     Private m_TTSFormat As Integer = 0
     Private m_CurrentMediaPath As String = ""
     Private m_PMMDatabase As DMSDatabase
-    Private Const DMSDatabaseName As String = "DMSData.db"
     Private m_Albums As New AlbumCollection
     ''' <summary>
     ''' This is declared WithEvents so that ProgressChanged from the current copy is forwarded to
